@@ -55,11 +55,14 @@ Namespace io.konik
       document.AddEmbeddedFile(FileName, xml)
       Dim catalog As PdfDictionary = document.Internals.Catalog
       Dim names As PdfArray = catalog.Elements.GetDictionary("/Names").Elements.GetDictionary("/EmbeddedFiles").Elements.GetArray("/Names")
-      Dim specification As PdfReference = CType(names.Elements(names.Elements.Count - 1), PdfReference)
-      Dim embedded As PdfDictionary = CType(specification.Value, PdfDictionary).Elements.GetDictionary("/EF").Elements.GetDictionary("/F")
-      embedded.Elements.SetName("/Subtype", "/text/xml")
-      CType(specification.Value, PdfDictionary).Elements.SetName("/AFRelationship", "/Alternative")
-      catalog.Elements("/AF") = New PdfArray(document, specification)
+      Dim index As Integer = 0
+      Do Until names.Elements.GetString(index) = FileName
+        index += 2
+      Loop
+      Dim specification As PdfDictionary = names.Elements.GetDictionary(index + 1)
+      specification.Elements.GetDictionary("/EF").Elements.GetDictionary("/F").Elements.SetName("/Subtype", "/text/xml")
+      specification.Elements.SetName("/AFRelationship", "/Alternative")
+      catalog.Elements("/AF") = New PdfArray(document, specification.Reference)
       Dim result As New MemoryStream()
       document.Save(result)
       outputPdf.write(result.ToArray())
