@@ -36,7 +36,6 @@ Public Class ZugferdTests
     Return Run("Export", exportPdf:=inputPdf, exportXml:=invoiceXml, exportPdfWithXml:=outputPdf)
   End Function
 
-
   <Fact>
   Public Sub Export_AttachesTheInvoiceToTheInputPages()
     Assert.Equal("", Export())
