@@ -101,6 +101,8 @@ Public Class frmZugferd
             ErrorText = ErrorText + "Die Datei " + ExportXML_File + " ist fehlerhaft. ZugFerd-Export wird abgebrochen"
             WriteErrorLog("Die Datei " + ExportXML_File + " ist fehlerhaft. ZugFerd-Export wird abgebrochen")
             Exit Sub
+          Finally
+            in_Stream.close()
           End Try
 
           ' Failures inside the helper are logged and appended to ErrorText rather than rethrown.
@@ -156,6 +158,8 @@ Public Class frmZugferd
   ''' PdfHandler. The output path is opened with FileOutputStream, which creates or truncates it.
   ''' </summary>
   Private Shared Sub attachInvoiceToPdf(ByVal invoice As Invoice, ByVal InputPDF_Path As String, ByVal OutputPDF_Path As String)
+    Dim in_Stream As java.io.InputStream = Nothing
+    Dim out_Stream As java.io.OutputStream = Nothing
     Try
       'The xml generation is triggered by creating the PdfHandler and then calling the appendInvoice method.
       'This method needs three things,
@@ -163,9 +167,9 @@ Public Class frmZugferd
 
       Dim handler As New io.konik.PdfHandler
       ' now we need the pdf to attach.]
-      Dim in_Stream As java.io.InputStream = New java.io.FileInputStream(InputPDF_Path)
+      in_Stream = New java.io.FileInputStream(InputPDF_Path)
       ' the output stream to write to.
-      Dim out_Stream As java.io.OutputStream = New java.io.FileOutputStream(OutputPDF_Path)
+      out_Stream = New java.io.FileOutputStream(OutputPDF_Path)
       ' Finally we can invoke the appendInvoice operation.
       handler.appendInvoice(invoice, in_Stream, out_Stream)
 
@@ -174,6 +178,9 @@ Public Class frmZugferd
     Catch ex As Exception
       WriteErrorLog(ex.Message & " " & ex.StackTrace)
       ErrorText = ErrorText & ex.Message & " " & ex.StackTrace
+    Finally
+      If in_Stream IsNot Nothing Then in_Stream.close()
+      If out_Stream IsNot Nothing Then out_Stream.close()
     End Try
 
   End Sub
@@ -184,6 +191,8 @@ Public Class frmZugferd
   ''' </summary>
   Private Sub extractInvoiceFromPdf(ByVal PDF_File As String, ByVal XML_File As String)
 
+    Dim in_Stream As java.io.InputStream = Nothing
+    Dim out_Stream As java.io.FileOutputStream = Nothing
     Try
       'We have at hand an ZugFerd invoice document and we want to extract the underlaying invoice 
       'xml or domain model. The only thing we need is the PdfHandler class. Let's have a look at the code.
@@ -191,7 +200,7 @@ Public Class frmZugferd
       ' To allow the processing of the document by the handler, we simply read the
       ' pdf into memory or transform the file into a stream if its to big.
       If System.IO.File.Exists(PDF_File) Then
-        Dim in_Stream As java.io.InputStream = New java.io.FileInputStream(PDF_File)
+        in_Stream = New java.io.FileInputStream(PDF_File)
         ' Now we perform the extraction.
         Dim invoice As io.konik.zugferd.Invoice = handler.extractInvoice(in_Stream)
         'Now you have the model or domain object from which you can use getters to access the information from the invoice. 
@@ -199,13 +208,16 @@ Public Class frmZugferd
         'memory consumption low. So,
 
         Dim it As New io.konik.InvoiceTransformer
-        Dim out_Stream As java.io.FileOutputStream = New java.io.FileOutputStream(XML_File)
+        out_Stream = New java.io.FileOutputStream(XML_File)
         it.fromModel(invoice, out_Stream)
       End If
     Catch ex As Exception
       ' here we should properly handle the exception...
       WriteErrorLog(ex.Message & " " & ex.StackTrace)
       ErrorText = ErrorText & ex.Message & " " & ex.StackTrace
+    Finally
+      If in_Stream IsNot Nothing Then in_Stream.close()
+      If out_Stream IsNot Nothing Then out_Stream.close()
     End Try
   End Sub
 
@@ -348,6 +360,7 @@ Public Class frmZugferd
         Next argument
       Else
         Application.Exit()
+        Return False
       End If
       Return True
     Catch ex As Exception

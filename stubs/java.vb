@@ -9,6 +9,10 @@ Namespace java.io
     Friend Sub New(ByVal data As Byte())
       Me.Data = data
     End Sub
+
+    ''' <summary>The bytes were read whole when the stream was made, so no handle is left to release.</summary>
+    Public Sub close()
+    End Sub
   End Class
 
   Public Class FileInputStream
@@ -21,11 +25,15 @@ Namespace java.io
 
   Public MustInherit Class OutputStream
     Friend MustOverride Sub write(ByVal bytes As Byte())
+
+    ''' <summary>Each write opens and closes the file itself, so no handle is left to release.</summary>
+    Public Sub close()
+    End Sub
   End Class
 
   ''' <summary>
   ''' Creates or truncates the file; each write reaches the disk before it returns, as Java's
-  ''' unbuffered FileOutputStream does, since the program never closes it.
+  ''' unbuffered FileOutputStream does.
   ''' </summary>
   Public Class FileOutputStream
     Inherits OutputStream
