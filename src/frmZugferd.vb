@@ -173,7 +173,6 @@ Public Class frmZugferd
       ' Finally we can invoke the appendInvoice operation.
       handler.appendInvoice(invoice, in_Stream, out_Stream)
 
-      Dim fi As New System.IO.FileInfo(OutputPDF_Path)
       ' here we should properly handle the exception...
     Catch ex As Exception
       WriteErrorLog(ex.Message & " " & ex.StackTrace)
@@ -308,7 +307,6 @@ Public Class frmZugferd
   End Sub
 
   Private Sub Delay(ByVal dblSecs As Double)
-    Dim X = Now.AddSeconds(1 / 86400)
     Const conOneSecond As Double = 1 / 86400
     ' conOneSecond is 1/86400 of a second, about 0.0000116 s, so the wait is effectively dblSecs.
     Dim dblWaitTil As Date = Now.AddSeconds(conOneSecond).AddSeconds(dblSecs)
