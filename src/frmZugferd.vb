@@ -259,7 +259,7 @@ Public Class frmZugferd
     End Try
   End Sub
 
-  Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+  Private Sub frmZugferd_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
     If GetCommandLines() Then
       ProgressBar1.Visible = True
